@@ -27,7 +27,7 @@ Public Class SMTPEmail
     Public Sub Send()
         Using msg As New Net.Mail.MailMessage(s.mailFrom, s.mailTo, If(Subject, ""), If(Body, ""))
             msg.SubjectEncoding = Encoding.UTF8
-            msg.BodyEncoding = Encoding.UTF8
+            msg.BodyEncoding = New UTF8Encoding(False)
             For Each f In files
                 msg.Attachments.Add(New Net.Mail.Attachment(f))
             Next

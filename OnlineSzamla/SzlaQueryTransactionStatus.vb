@@ -49,9 +49,11 @@ Public Class SzlaQueryTransactionStatus
         Dim rows As New List(Of StatusResultType)
         For Each pr As ProcessingResultType In InvoiceStatus.processingResults
             Dim szamlaszam As String = Nothing
-            If Not String.IsNullOrEmpty(pr.originalRequest) Then
+            ' A nem jól formált eredeti dokumentumnak nincs számlaszáma
+            Try
                 szamlaszam = XElement.Parse(Utils.DecodeData(pr.originalRequest, pr.compressedContentIndicator)).Descendants().FirstOrDefault(Function(e) e.Name.LocalName = "invoiceNumber" OrElse e.Name.LocalName = "annulmentReference")?.Value
-            End If
+            Catch ex As Exception
+            End Try
             Dim n As Integer = rows.Count
             AddRows(rows, pr, szamlaszam, "technical", pr.technicalValidationMessages)
             AddRows(rows, pr, szamlaszam, "business", pr.businessValidationMessages)

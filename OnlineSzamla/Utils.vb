@@ -44,7 +44,7 @@ Public Class Utils
             New XElement(Api + "softwareDevName", "VALVATRA"),
             New XElement(Api + "softwareDevContact", "info@valvatra.hu"),
             New XElement(Api + "softwareDevCountryCode", "HU"),
-            New XElement(Api + "softwareDevTaxNumber", s.taxNumber))
+            New XElement(Api + "softwareDevTaxNumber", If(s.tesztUsed, s.t_taxNumber, s.taxNumber)))
     End Sub
 
     ''' <summary>
