@@ -66,4 +66,19 @@ Public Class ServiceTests
         Assert.Equal("TokenExchangeRequest", request.Name.LocalName)
         Assert.Equal("tesztelek01", request.Descendants().First(Function(e) e.Name.LocalName = "login").Value)
     End Sub
+    <Fact>
+    Public Sub ARefusedRequestWritesEachValidationMessage()
+        Dim o As New Olsz(services)
+        o.Run("QUERYTAXPAYER", "1234567", o.W("hiba.txt"))
+        Dim rows As String() = File.ReadAllLines(o.W("hiba.txt"))
+        Assert.StartsWith("ERROR;INVALID_REQUEST;", rows(1))
+        Assert.StartsWith("ERROR;SCHEMA_VIOLATION;", rows(2))
+    End Sub
+
+    <Fact>
+    Public Sub TestModeWithTesztWarningShowsAMessageBeforeSending()
+        Dim o As New Olsz(services, extra:="<tesztWarning>true</tesztWarning>")
+        Assert.NotNull(o.ShowsWindow("OK", "TOKENEXCHANGE", o.W("token.txt")))
+        Assert.False(File.Exists(o.W("token.txt")))
+    End Sub
 End Class

@@ -60,6 +60,9 @@ Public Class ToolTests
             Assert.StartsWith("Sor: 5, pozíció: ", errors(0))
             Assert.Contains("taxpayerId", errors(0))
             Assert.Contains("currencyCode", errors(1))
+            File.WriteAllText(o.W("tort.xml"), "<InvoiceData>")
+            o.Run("VALIDATE", o.W("tort.xml"), o.W("tort.txt"), way)
+            Assert.StartsWith("Sor: 1, pozíció: 14, hiba: ", o.Read("tort.txt"))
         Next
     End Sub
 
