@@ -37,7 +37,7 @@ Public Class AppSettings
     ''' <summary>
     ''' A beállítás fájl elérési útvonala: OnlineSzamla.xml az OnlineSzamla.dll mellett
     ''' </summary>
-    Public Shared Function FilePath() As String
+    Private Shared Function FilePath() As String
         Return Path.Combine(Path.GetDirectoryName(GetType(AppSettings).Assembly.Location), "OnlineSzamla.xml")
     End Function
 

@@ -26,7 +26,7 @@ Public Class Utils
         "3.0 - Online Számla API v3.0 kliens: token, számla és technikai érvénytelenítés beküldés, lekérdezések" & vbNewLine &
         "3.0 - XSD validálás, XSD megtekintő, fájl SHA256, levélküldés, beállítások"
 
-    Private Shared ReadOnly Api As XNamespace = "http://schemas.nav.gov.hu/OSA/3.0/api"
+    Private Shared ReadOnly Api As XNamespace = SzlaRequest.Api
 
     ''' <summary>
     ''' A futás paramétereinek beállítása: szolgáltatás címek, szoftver blokk, séma útvonal
@@ -42,7 +42,7 @@ Public Class Utils
             New XElement(Api + "softwareOperation", "LOCAL_SOFTWARE"),
             New XElement(Api + "softwareMainVersion", "3.21"),
             New XElement(Api + "softwareDevName", "VALVATRA"),
-            New XElement(Api + "softwareDevContact", "info@valvatra.hu"),
+            New XElement(Api + "softwareDevContact", s.mailFrom),
             New XElement(Api + "softwareDevCountryCode", "HU"),
             New XElement(Api + "softwareDevTaxNumber", If(s.tesztUsed, s.t_taxNumber, s.taxNumber)))
     End Sub
