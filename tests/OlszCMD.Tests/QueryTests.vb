@@ -6,7 +6,9 @@ Public Class QueryTests
     Private ReadOnly services As Services
     Private ReadOnly supplier, customer As Olsz
     Private ReadOnly number As String = "Q" & Guid.NewGuid.ToString("N").Substring(0, 10).ToUpper
-    Private ReadOnly day As String = New DateTime(2019, 1, 1).AddDays(New Random().Next(3000)).ToString("yyyy-MM-dd")
+    ''' <summary>An issue date of this test's own (the stand-in keeps every invoice of the run; the others use 2021-03-01).</summary>
+    Private Shared days As Integer
+    Private ReadOnly day As String = New DateTime(2022, 1, 1).AddDays(Threading.Interlocked.Increment(days)).ToString("yyyy-MM-dd")
 
     ''' <summary>A base invoice and a _MODIFY of it, from the supplier to the customer.</summary>
     Public Sub New(ByVal services As Services)
