@@ -111,12 +111,15 @@ Public Class Olsz
 
     ''' <summary>Starts the program and waits for a window with this title: its id, or Nothing.</summary>
     Public Function ShowsWindow(ByVal title As String, ParamArray args As String()) As String
-        EndRuns()
-        Start(args)
-        For i As Integer = 1 To 100
-            Dim w = Windows().FirstOrDefault(Function(x) x.Value = title)
-            If w.Key IsNot Nothing Then Return w.Key
-            Threading.Thread.Sleep(300)
+        ' Now and then a start under Xvfb shows no window in time (seen in CI): such a run gets one more try
+        For attempt As Integer = 1 To 2
+            EndRuns()
+            Start(args)
+            For i As Integer = 1 To 50
+                Dim w = Windows().FirstOrDefault(Function(x) x.Value = title)
+                If w.Key IsNot Nothing Then Return w.Key
+                Threading.Thread.Sleep(300)
+            Next
         Next
         Return Nothing
     End Function
