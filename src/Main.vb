@@ -483,9 +483,9 @@ Public NotInheritable Class Main
                                         ' are read, in either order. Any arguments after them
                                         ' are ignored.
                                         If params.Length > 5 Then
-                                            If params(4).ToUpper = "FR" And params(5) = "OR" Then
+                                            If params(4).ToUpper = "FR" And params(5).ToUpper = "OR" Then
                                                 QueryTransactionStatus(params(2), params(3), params(4), params(5))
-                                            ElseIf params(5).ToUpper = "FR" And params(4) = "OR" Then
+                                            ElseIf params(5).ToUpper = "FR" And params(4).ToUpper = "OR" Then
                                                 QueryTransactionStatus(params(2), params(3), params(5), params(4))
                                             Else
                                                 MessageBox.Show("A kiegészítő paraméterek csak FR - Full response és OR - OriginalRequest értéket vehetnek fel")
@@ -1369,8 +1369,8 @@ Public NotInheritable Class Main
                 Dim r As InvoiceDataResultType = invOp.InvoiceData.invoiceDataResult
                 If r IsNot Nothing Then
                     sw.WriteLine(invOp.getInvoiceResultDelimited(True, ";"))
-                    sw.Close()
                 End If
+                sw.Close()
 
 
                 ' GIX in TXT mode also writes the invoice XML, for example VALASZ.TXT gives
@@ -1453,9 +1453,7 @@ Public NotInheritable Class Main
         'QUERYTRANSACTIONSTATUS  24KYOCEJVFDU
         invOp.SetTransactionID(tranzakcioID)
 
-        ' The comparison is case-sensitive, so only the exact text "OR" asks for the original
-        ' request.
-        If originalrequest = "OR" Then
+        If originalrequest.ToUpper = "OR" Then
             invOp.returnOriginalRequest = True
             invOp.returnOriginalRequestSpecified = True
         Else
@@ -1525,9 +1523,7 @@ Public NotInheritable Class Main
     Private Shared Sub QueryInvoiceDigest(ByVal page As Integer, ByVal direction As String, ByVal paramfile As String, ByVal responsepath As String)
         Dim invOp As New OnlineSzamla.SzlaQueryInvoiceDigestrequest()
         invOp.page = page
-        ' This comparison is case-sensitive, and Menu does not upper-case the argument, so
-        ' "out" selects IN.
-        invOp.invoiceDirection = IIf(direction = "OUT", InvoiceDirectionType.OUT, InvoiceDirectionType.IN)
+        invOp.invoiceDirection = IIf(direction.ToUpper = "OUT", InvoiceDirectionType.OUT, InvoiceDirectionType.IN)
 
         invOp.AddParamFromFile(paramfile)
 

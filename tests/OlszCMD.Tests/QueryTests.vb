@@ -56,6 +56,8 @@ Public Class QueryTests
         Assert.StartsWith("invoiceNumber;invoiceOperation;invoiceCategory;invoiceIssueDate;supplierTaxNumber", rows(0))
         Assert.Contains($"{number};CREATE;NORMAL;{day};12345678;Teszt Szállító Kft.;87654321;Teszt Vevő Bt.;", rows(1))
         Assert.Contains($"{number}-M;MODIFY;", rows(2))
+        supplier.Run("QUERYINVOICEDIGEST", "1", "out", supplier.W("PARAMS.TXT"), supplier.W("kisbetu.txt"))
+        Assert.Equal("1;1", File.ReadAllLines(supplier.W("kisbetu.txt"))(1))
         File.WriteAllText(customer.W("PARAMS.TXT"), File.ReadAllText(supplier.W("PARAMS.TXT")) & vbNewLine & "additionalQueryParams.taxNumber=12345678")
         customer.Run("QUERYINVOICEDIGEST", "1", "IN", customer.W("PARAMS.TXT"), customer.W("digest.xml"))
         Assert.Equal(2, XElement.Parse(customer.Read("digest.xml")).Descendants().Count(Function(e) e.Name.LocalName = "invoiceDigest"))
