@@ -37,97 +37,97 @@ Public NotInheritable Class Main
         ' name, and fewer than two items means no function was given.
         Dim params() As String = Environment.GetCommandLineArgs()
         Dim l2 As Integer = params.Length
-        Dim reader As StringBuilder = New StringBuilder
+        Dim writer As New StringBuilder
 
         ' With no function given, the help text is shown in a dialog instead of running
         ' anything.
         If (l2 < 2) Then
             'Ha nincs megadva egy sem
-            reader.AppendLine("{\rtf1\ansi\deff0{\fonttbl{\f0\fnil\fcharset0 Microsoft Sans Serif;}{\f1\fnil Microsoft Sans Serif;}}\viewkind4\uc1\pard\lang2052\f0\fs20")
-            reader.AppendLine("{\colortbl;\red0\green0\blue0;\red0\green0\blue255;\red255\green0\blue0;}")
-            reader.AppendLine("\cf2\b A konzolos modul használata: \b0\par")
-            reader.AppendLine("\cf3\par")
-            reader.AppendLine("A szögletes zárójel [opcionális] paramétert jelöl\par")
-            reader.AppendLine("\cf1\par")
-            reader.AppendLine("\b Technikai érvénytelenítés beküldése:\b0\par")
+            writer.AppendLine("{\rtf1\ansi\deff0{\fonttbl{\f0\fnil\fcharset0 Microsoft Sans Serif;}{\f1\fnil Microsoft Sans Serif;}}\viewkind4\uc1\pard\lang2052\f0\fs20")
+            writer.AppendLine("{\colortbl;\red0\green0\blue0;\red0\green0\blue255;\red255\green0\blue0;}")
+            writer.AppendLine("\cf2\b A konzolos modul használata: \b0\par")
+            writer.AppendLine("\cf3\par")
+            writer.AppendLine("A szögletes zárójel [opcionális] paramétert jelöl\par")
+            writer.AppendLine("\cf1\par")
+            writer.AppendLine("\b Technikai érvénytelenítés beküldése:\b0\par")
             ' In RTF, "\\" prints one backslash, so this line shows C:\TMP\[ANNUL.XML].
-            reader.AppendLine("OlszCommandline  MANAGEANNULMENT  C:\\TMP\\[ANNUL.XML]  C:\\TMP\\VALASZ.TXT\par")
-            reader.AppendLine("OlszCommandline  MANAGEANNULMENT  C:\\TMP\\[ANNUL.XML]  C:\\TMP\\VALASZ.XML [FR]\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Számlaadat-szolgáltatás beküldése:\b0\par")
-            reader.AppendLine("OlszCommandline  MANAGEINVOICE  C:\\TMP\\[SZAMLA.XML]  C:\\TMP\\VALASZ.TXT [GZIP]\par")
-            reader.AppendLine("OlszCommandline  MANAGEINVOICE  C:\\TMP\\[SZAMLA.XML]  C:\\TMP\\VALASZ.XML  [FR] [GZIP]\par")
-            reader.AppendLine("OlszCommandline  MANAGEINVOICE  C:\\TMP\\SZAMLA.XML  C:\\TMP\\VALASZ.XML  [FR] [GZIP] [E-HASH:] [CI] \par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Számlalánc kivonatos lekérdezése:\b0\par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICECHAINDIGEST  1  00001/2020  OUT  C:\\TMP\\VALASZ.XML \par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICECHAINDIGEST  1  00001/2020  IN:28040507  C:\\TMP\\VALASZ.XML \par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICECHAINDIGEST  1  00001/2020  OUT  C:\\TMP\\VALASZ.TXT \par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICECHAINDIGEST  1  00001/2020  IN:28040507  C:\\TMP\\VALASZ.TXT \par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Sikeres adatszolgáltatás ellenőrzése:\b0\par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICECHECK  1  00001/2020  OUT  C:\\TMP\\VALASZ.TXT \par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICECHECK  1  00001/2020  IN:28040507  C:\\TMP\\VALASZ.TXT \par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICECHECK  1  00001/2020  OUT  C:\\TMP\\VALASZ.XML \par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICECHECK  1  00001/2020  IN:28040507  C:\\TMP\\VALASZ.XML \par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Számlaadatok teljes adattartalmú lekérdezése:\b0\par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICEDATA  1  00001/2020  OUT C:\\TMP\\VALASZ.TXT [GIX]\par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICEDATA  1  00001/2020  IN:28040507 C:\\TMP\\VALASZ.TXT [GIX]\par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICEDATA  1  00001/2020  OUT C:\\TMP\\VALASZ.XML [GIX] \par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICEDATA  1  00001/2020  IN:28040507 C:\\TMP\\VALASZ.XML [GIX] \par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Számlaadatok kivonatos lekérdezése:\b0\par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICEDIGEST  1  OUT C:\\TMP\\PARAMS.TXT  C:\\TMP\\VALASZ.TXT \par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICEDIGEST  1  IN C:\\TMP\\PARAMS.TXT  C:\\TMP\\VALASZ.TXT \par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICEDIGEST  1  OUT C:\\TMP\\PARAMS.TXT  C:\\TMP\\VALASZ.XML \par")
-            reader.AppendLine("OlszCommandline  QUERYINVOICEDIGEST  1  IN C:\\TMP\\PARAMS.TXT  C:\\TMP\\VALASZ.XML \par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b  Beküldött tranzakciók lekérdezése megadott időintervallum alapján:\b0\par")
-            reader.AppendLine("OlszCommandline  QUERYTRANSACTIONLIST  1  2020-02-01T06:46:42.000Z/2020-02-01T12:46:42.000Z  C:\\TMP\\VALASZ.TXT \par")
-            reader.AppendLine("OlszCommandline  QUERYTRANSACTIONLIST  1  2020-02-01T06:46:42.000Z/2020-02-01T12:46:42.000Z  C:\\TMP\\VALASZ.XML \par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Feldolgozási eredményének lekérdezése:\b0\par")
-            reader.AppendLine("OlszCommandline  QUERYTRANSACTIONSTATUS  24KYOCEJVFDU  C:\\TMP\\VALASZ.TXT  [OR]\par")
-            reader.AppendLine("OlszCommandline  QUERYTRANSACTIONSTATUS  24KYOCEJVFDU  C:\\TMP\\VALASZ.XML  [FR]  [OR]\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Belföldi adószám ellenőrzése:\b0\par")
-            reader.AppendLine("OlszCommandline  QUERYTAXPAYER  380440507  C:\\TMP\\VALASZ.TXT [FR]\par")
-            reader.AppendLine("OlszCommandline  QUERYTAXPAYER  380440507  C:\\TMP\\VALASZ.XML [FR]\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Tokenkérés:\b0\par")
-            reader.AppendLine("OlszCommandline  TOKENEXCHANGE  C:\\TMP\\VALASZ.TXT\par")
-            reader.AppendLine("OlszCommandline  TOKENEXCHANGE  C:\\TMP\\VALASZ.XML [FR]\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Fájl SHA256 checksum:\b0\par")
-            reader.AppendLine("OlszCommandline  FILESHA256  C:\\TMP\\SZAMLA.PDF C:\\TMP\\VALASZ.TXT\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Fájl megtekintő:\b0\par")
-            reader.AppendLine("OlszCommandline  VIEW  C:\\TMP\\VALASZ.TXT\par")
-            reader.AppendLine("OlszCommandline  VIEW  C:\\TMP\\VALASZ.XML\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Levélküldés:\b0\par")
-            reader.AppendLine("OlszCommandline  MAIL  [C:\\TMP\\MAIL.TXT] [C:\\TMP\\RESPONSE:_1.XML]...[C:\\TMP\\RESPONSE_3.TXT]\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b XML validálás:\b0\par")
-            reader.AppendLine("OlszCommandline  VALIDATE  C:\\TMP\\SZAMLA.XML  C:\\TMP\\VALASZ.TXT  [3RD]\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b XSD megtekintő/szótárazó:\b0\par")
-            reader.AppendLine("OlszCommandline  XSD\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Beállítások:\b0\par")
-            reader.AppendLine("OlszCommandline  SETTINGS\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Modul teszt/éles státusz lekérdezése:\b0\par")
-            reader.AppendLine("OlszCommandline  STATUS  [C:\\TMP\\VALASZ.TXT]\par")
-            reader.AppendLine("\par")
-            reader.AppendLine("\b Modul verzió lekérdezése:\b0\par")
-            reader.AppendLine("OlszCommandline  VERSION  [C:\\TMP\\VALASZ.TXT]\par")
+            writer.AppendLine("OlszCommandline  MANAGEANNULMENT  C:\\TMP\\[ANNUL.XML]  C:\\TMP\\VALASZ.TXT\par")
+            writer.AppendLine("OlszCommandline  MANAGEANNULMENT  C:\\TMP\\[ANNUL.XML]  C:\\TMP\\VALASZ.XML [FR]\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Számlaadat-szolgáltatás beküldése:\b0\par")
+            writer.AppendLine("OlszCommandline  MANAGEINVOICE  C:\\TMP\\[SZAMLA.XML]  C:\\TMP\\VALASZ.TXT [GZIP]\par")
+            writer.AppendLine("OlszCommandline  MANAGEINVOICE  C:\\TMP\\[SZAMLA.XML]  C:\\TMP\\VALASZ.XML  [FR] [GZIP]\par")
+            writer.AppendLine("OlszCommandline  MANAGEINVOICE  C:\\TMP\\SZAMLA.XML  C:\\TMP\\VALASZ.XML  [FR] [GZIP] [E-HASH:] [CI] \par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Számlalánc kivonatos lekérdezése:\b0\par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICECHAINDIGEST  1  00001/2020  OUT  C:\\TMP\\VALASZ.XML \par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICECHAINDIGEST  1  00001/2020  IN:28040507  C:\\TMP\\VALASZ.XML \par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICECHAINDIGEST  1  00001/2020  OUT  C:\\TMP\\VALASZ.TXT \par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICECHAINDIGEST  1  00001/2020  IN:28040507  C:\\TMP\\VALASZ.TXT \par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Sikeres adatszolgáltatás ellenőrzése:\b0\par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICECHECK  1  00001/2020  OUT  C:\\TMP\\VALASZ.TXT \par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICECHECK  1  00001/2020  IN:28040507  C:\\TMP\\VALASZ.TXT \par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICECHECK  1  00001/2020  OUT  C:\\TMP\\VALASZ.XML \par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICECHECK  1  00001/2020  IN:28040507  C:\\TMP\\VALASZ.XML \par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Számlaadatok teljes adattartalmú lekérdezése:\b0\par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICEDATA  1  00001/2020  OUT C:\\TMP\\VALASZ.TXT [GIX]\par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICEDATA  1  00001/2020  IN:28040507 C:\\TMP\\VALASZ.TXT [GIX]\par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICEDATA  1  00001/2020  OUT C:\\TMP\\VALASZ.XML [GIX] \par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICEDATA  1  00001/2020  IN:28040507 C:\\TMP\\VALASZ.XML [GIX] \par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Számlaadatok kivonatos lekérdezése:\b0\par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICEDIGEST  1  OUT C:\\TMP\\PARAMS.TXT  C:\\TMP\\VALASZ.TXT \par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICEDIGEST  1  IN C:\\TMP\\PARAMS.TXT  C:\\TMP\\VALASZ.TXT \par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICEDIGEST  1  OUT C:\\TMP\\PARAMS.TXT  C:\\TMP\\VALASZ.XML \par")
+            writer.AppendLine("OlszCommandline  QUERYINVOICEDIGEST  1  IN C:\\TMP\\PARAMS.TXT  C:\\TMP\\VALASZ.XML \par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b  Beküldött tranzakciók lekérdezése megadott időintervallum alapján:\b0\par")
+            writer.AppendLine("OlszCommandline  QUERYTRANSACTIONLIST  1  2020-02-01T06:46:42.000Z/2020-02-01T12:46:42.000Z  C:\\TMP\\VALASZ.TXT \par")
+            writer.AppendLine("OlszCommandline  QUERYTRANSACTIONLIST  1  2020-02-01T06:46:42.000Z/2020-02-01T12:46:42.000Z  C:\\TMP\\VALASZ.XML \par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Feldolgozási eredményének lekérdezése:\b0\par")
+            writer.AppendLine("OlszCommandline  QUERYTRANSACTIONSTATUS  24KYOCEJVFDU  C:\\TMP\\VALASZ.TXT  [OR]\par")
+            writer.AppendLine("OlszCommandline  QUERYTRANSACTIONSTATUS  24KYOCEJVFDU  C:\\TMP\\VALASZ.XML  [FR]  [OR]\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Belföldi adószám ellenőrzése:\b0\par")
+            writer.AppendLine("OlszCommandline  QUERYTAXPAYER  380440507  C:\\TMP\\VALASZ.TXT [FR]\par")
+            writer.AppendLine("OlszCommandline  QUERYTAXPAYER  380440507  C:\\TMP\\VALASZ.XML [FR]\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Tokenkérés:\b0\par")
+            writer.AppendLine("OlszCommandline  TOKENEXCHANGE  C:\\TMP\\VALASZ.TXT\par")
+            writer.AppendLine("OlszCommandline  TOKENEXCHANGE  C:\\TMP\\VALASZ.XML [FR]\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Fájl SHA256 checksum:\b0\par")
+            writer.AppendLine("OlszCommandline  FILESHA256  C:\\TMP\\SZAMLA.PDF C:\\TMP\\VALASZ.TXT\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Fájl megtekintő:\b0\par")
+            writer.AppendLine("OlszCommandline  VIEW  C:\\TMP\\VALASZ.TXT\par")
+            writer.AppendLine("OlszCommandline  VIEW  C:\\TMP\\VALASZ.XML\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Levélküldés:\b0\par")
+            writer.AppendLine("OlszCommandline  MAIL  [C:\\TMP\\MAIL.TXT] [C:\\TMP\\RESPONSE:_1.XML]...[C:\\TMP\\RESPONSE_3.TXT]\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b XML validálás:\b0\par")
+            writer.AppendLine("OlszCommandline  VALIDATE  C:\\TMP\\SZAMLA.XML  C:\\TMP\\VALASZ.TXT  [3RD]\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b XSD megtekintő/szótárazó:\b0\par")
+            writer.AppendLine("OlszCommandline  XSD\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Beállítások:\b0\par")
+            writer.AppendLine("OlszCommandline  SETTINGS\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Modul teszt/éles státusz lekérdezése:\b0\par")
+            writer.AppendLine("OlszCommandline  STATUS  [C:\\TMP\\VALASZ.TXT]\par")
+            writer.AppendLine("\par")
+            writer.AppendLine("\b Modul verzió lekérdezése:\b0\par")
+            writer.AppendLine("OlszCommandline  VERSION  [C:\\TMP\\VALASZ.TXT]\par")
             ' Closes the group opened by "{\rtf1" on the first line. The Rtf property throws
             ' ArgumentException for text that is not valid RTF.
-            reader.AppendLine("}")
+            writer.AppendLine("}")
             Dim frm As New OnlineSzamla.frmFileViewer
-            frm.RichTextBox1.Rtf = reader.ToString
+            frm.RichTextBox1.Rtf = writer.ToString
             frm.Text = "Hiányzó paraméterek"
             frm.ShowDialog()
         Else
@@ -1040,28 +1040,28 @@ Public NotInheritable Class Main
         If Not String.IsNullOrEmpty(manCall.response) Then
             ' The response file is written only when funcCode is OK.
             If manCall.Transaction.result.funcCode.ToString = "OK" Then
-                Dim reader As New StringBuilder
+                Dim writer As New StringBuilder
                 ' TXT output is two lines, "transactionid" and then the id. XML output without
                 ' FR is a bare transactionId fragment with the id on its own line, not a full
                 ' document.
                 If Path.GetExtension(responsepath).ToUpper = ".TXT" Then
-                    reader.AppendLine("transactionid")
-                    reader.AppendLine(manCall.Transaction.transactionId)
+                    writer.AppendLine("transactionid")
+                    writer.AppendLine(manCall.Transaction.transactionId)
                 Else
                     If fullresponse.ToUpper = "FR" Then
-                        reader.Append(manCall.response)
+                        writer.Append(manCall.response)
                     Else
                         'XML struktura:
-                        reader.AppendLine("<transactionId>")
-                        reader.AppendLine(manCall.Transaction.transactionId)
-                        reader.AppendLine("</transactionId>")
+                        writer.AppendLine("<transactionId>")
+                        writer.AppendLine(manCall.Transaction.transactionId)
+                        writer.AppendLine("</transactionId>")
                     End If
 
                 End If
 
                 ' Append is False, so an existing response file is overwritten.
                 Dim sw As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(responsepath, False)
-                sw.WriteLine(reader.ToString)
+                sw.WriteLine(writer.ToString)
                 sw.Close()
             End If
         Else
@@ -1164,25 +1164,25 @@ Public NotInheritable Class Main
         If Not String.IsNullOrEmpty(manCall.response) Then
             ' The response file is written only when funcCode is OK.
             If manCall.Transaction.result.funcCode.ToString = "OK" Then
-                Dim reader As New StringBuilder
+                Dim writer As New StringBuilder
                 ' Same output shapes as in ManageAnnulment: two TXT lines, the raw response
                 ' with FR, otherwise a bare transactionId fragment.
                 If Path.GetExtension(responsepath).ToUpper = ".TXT" Then
-                    reader.AppendLine("transactionid")
-                    reader.AppendLine(manCall.Transaction.transactionId)
+                    writer.AppendLine("transactionid")
+                    writer.AppendLine(manCall.Transaction.transactionId)
                 Else
                     If fullresponse Then
-                        reader.Append(manCall.response)
+                        writer.Append(manCall.response)
                     Else
                         'XML struktura:
-                        reader.AppendLine("<transactionId>")
-                        reader.AppendLine(manCall.Transaction.transactionId)
-                        reader.AppendLine("</transactionId>")
+                        writer.AppendLine("<transactionId>")
+                        writer.AppendLine(manCall.Transaction.transactionId)
+                        writer.AppendLine("</transactionId>")
                     End If
                 End If
 
                 Dim sw As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(responsepath, False)
-                sw.WriteLine(reader.ToString)
+                sw.WriteLine(writer.ToString)
                 sw.Close()
             End If
         Else
@@ -1708,12 +1708,12 @@ Public NotInheritable Class Main
             sw.Close()
         Else
 
-            Dim r As New StringBuilder
-            r.AppendLine(version & vbNewLine & creator & vbNewLine & created)
-            r.AppendLine()
-            r.AppendLine(Utils.History)
+            Dim writer As New StringBuilder
+            writer.AppendLine(version & vbNewLine & creator & vbNewLine & created)
+            writer.AppendLine()
+            writer.AppendLine(Utils.History)
             Dim frm As New OnlineSzamla.frmFileViewer
-            frm.RichTextBox1.Text = r.ToString
+            frm.RichTextBox1.Text = writer.ToString
             frm.Text = "Verzió információk"
             frm.ShowDialog()
         End If
