@@ -36,12 +36,11 @@ Public NotInheritable Class Main
         ' GetCommandLineArgs puts the executable path at index 0. So params(1) is the function
         ' name, and fewer than two items means no function was given.
         Dim params() As String = Environment.GetCommandLineArgs()
-        Dim l2 As Integer = params.Length
         Dim writer As New StringBuilder
 
         ' With no function given, the help text is shown in a dialog instead of running
         ' anything.
-        If (l2 < 2) Then
+        If params.Length < 2 Then
             'Ha nincs megadva egy sem
             writer.AppendLine("{\rtf1\ansi\deff0{\fonttbl{\f0\fnil\fcharset0 Microsoft Sans Serif;}{\f1\fnil Microsoft Sans Serif;}}\viewkind4\uc1\pard\lang2052\f0\fs20")
             writer.AppendLine("{\colortbl;\red0\green0\blue0;\red0\green0\blue255;\red255\green0\blue0;}")
@@ -1088,23 +1087,23 @@ Public NotInheritable Class Main
             ' array, which is why this loop also starts at 4.
             For i As Short = 4 To Params.Length - 1
 
-                If Params(i).ToString.ToUpper = "GZIP" Then
+                If Params(i).ToUpper = "GZIP" Then
                     GZipRequest = True
                 End If
 
-                If Params(i).ToString.ToUpper = "FR" Then
+                If Params(i).ToUpper = "FR" Then
                     fullresponse = True
                 End If
 
-                If Params(i).ToString.ToUpper.Contains("E-HASH:") Then
+                If Params(i).ToUpper.Contains("E-HASH:") Then
                     ' The value keeps the upper-casing done for the match, so "e-hash:ab12"
                     ' sets ehash to "AB12". If the option is given more than once, the last
                     ' one wins.
-                    ehash = Params(i).ToString.ToUpper.Replace("E-HASH:", "")
+                    ehash = Params(i).ToUpper.Replace("E-HASH:", "")
 
                 End If
 
-                If Params(i).ToString.ToUpper = "CI" Then
+                If Params(i).ToUpper = "CI" Then
                     ci = True
                 End If
             Next
@@ -1205,7 +1204,7 @@ Public NotInheritable Class Main
         ' "IN:28040507", selects IN.
         Dim dirx As InvoiceDirectionType = IIf(direction.ToUpper = "OUT", InvoiceDirectionType.OUT, InvoiceDirectionType.IN)
         Utils.SetPropertyEx(invOp, "page", page, True)
-        Utils.SetPropertyEx(invOp, "invoiceChainQuery.invoiceNumber", szlaszam.ToString.Trim, True)
+        Utils.SetPropertyEx(invOp, "invoiceChainQuery.invoiceNumber", szlaszam.Trim, True)
         Utils.SetPropertyEx(invOp, "invoiceChainQuery.invoiceDirection", dirx, True)
         If direction.ToUpper.StartsWith("IN") Then
             If direction.Contains(":") Then
@@ -1272,7 +1271,7 @@ Public NotInheritable Class Main
     Private Shared Sub QueryInvoiceCheck(ByVal page As Integer, ByVal szlaszam As String, ByVal direction As String, ByVal responsepath As String, Optional ByVal gi As String = "")
         Dim invOp As New OnlineSzamla.SzlaQueryInvoiceCheckRequest()
         Dim dirx As InvoiceDirectionType = IIf(direction.ToUpper = "OUT", InvoiceDirectionType.OUT, InvoiceDirectionType.IN)
-        Utils.SetPropertyEx(invOp, "invoiceNumberQuery.invoiceNumber", szlaszam.ToString.Trim, True)
+        Utils.SetPropertyEx(invOp, "invoiceNumberQuery.invoiceNumber", szlaszam.Trim, True)
         Utils.SetPropertyEx(invOp, "invoiceNumberQuery.invoiceDirection", dirx, True)
         If direction.ToUpper.StartsWith("IN") Then
             If direction.Contains(":") Then
@@ -1332,7 +1331,7 @@ Public NotInheritable Class Main
 
 
         Dim dirx As InvoiceDirectionType = IIf(direction.ToUpper = "OUT", InvoiceDirectionType.OUT, InvoiceDirectionType.IN)
-        Utils.SetPropertyEx(invOp, "invoiceNumberQuery.invoiceNumber", szlaszam.ToString.Trim, True)
+        Utils.SetPropertyEx(invOp, "invoiceNumberQuery.invoiceNumber", szlaszam.Trim, True)
         Utils.SetPropertyEx(invOp, "invoiceNumberQuery.invoiceDirection", dirx, True)
         If direction.ToUpper.StartsWith("IN") Then
             If direction.Contains(":") Then
@@ -1366,8 +1365,7 @@ Public NotInheritable Class Main
                 End If
             Else
                 Dim sw As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(responsepath, False)
-                Dim r As InvoiceDataResultType = invOp.InvoiceData.invoiceDataResult
-                If r IsNot Nothing Then
+                If invOp.InvoiceData.invoiceDataResult IsNot Nothing Then
                     sw.WriteLine(invOp.getInvoiceResultDelimited(True, ";"))
                 End If
                 sw.Close()
@@ -1687,10 +1685,9 @@ Public NotInheritable Class Main
     ''' <param name="responsepath">A válasz fájl elérési útvonala</param>
     ''' <remarks></remarks>
     Private Shared Sub FileSHA256(ByVal filePath As String, ByVal responsepath As String)
-        Dim hibalista As String = Nothing
-        hibalista = Utils.FileSHA256(filePath)
+        Dim checksum As String = Utils.FileSHA256(filePath)
         Dim sw As StreamWriter = My.Computer.FileSystem.OpenTextFileWriter(responsepath, False)
-        sw.WriteLine(hibalista)
+        sw.WriteLine(checksum)
         sw.Close()
     End Sub
 
