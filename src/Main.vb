@@ -1136,24 +1136,24 @@ Public NotInheritable Class Main
         ' "_STORNO" gives STORNO, and "_ANNUL" or no marker leaves CREATE. The tests run in
         ' this order, so C:\TMP\SZAMLA_MODIFY_STORNO.XML is sent as MODIFY. A marker in a
         ' folder name counts too.
-        Dim m As ManageInvoiceOperationType = ManageInvoiceOperationType.CREATE
+        Dim operation As ManageInvoiceOperationType = ManageInvoiceOperationType.CREATE
         'ANNUL
         'MODIFY
         'STORNO
         If xmlFile.ToUpper.Contains("_MODIFY") Then
-            m = ManageInvoiceOperationType.MODIFY
+            operation = ManageInvoiceOperationType.MODIFY
         ElseIf xmlFile.ToUpper.Contains("_STORNO") Then
-            m = ManageInvoiceOperationType.STORNO
+            operation = ManageInvoiceOperationType.STORNO
         ElseIf xmlFile.ToUpper.Contains("_ANNUL") Then
-            m = ManageInvoiceOperationType.CREATE
+            operation = ManageInvoiceOperationType.CREATE
         End If
 
         ' Folder mode applies when the path ends in a separator. The operation type and the
         ' GZIP flag are passed in both modes.
         If String.IsNullOrEmpty(Path.GetFileName(xmlFile)) Then
-            manCall.AddSzamlaXmlfromDirectory(xmlFile, m, GZipRequest)
+            manCall.AddSzamlaXmlfromDirectory(xmlFile, operation, GZipRequest)
         Else
-            manCall.AddSzamlaXmlfromFile(xmlFile, m, GZipRequest)
+            manCall.AddSzamlaXmlfromFile(xmlFile, operation, GZipRequest)
         End If
 
         manCall.exchangeToken = exchangeToken
@@ -1400,10 +1400,10 @@ Public NotInheritable Class Main
         ' "2020-02-01T06:46:42.000Z/2020-02-01T12:46:42.000Z" gives the two timestamps.
         ' Without a "/", IndexOf returns -1 and Left throws ArgumentException. An unparsable
         ' part throws in the DateTime conversion. Main reports both cases.
-        Dim s1 As String = Left(utcdatetime, utcdatetime.IndexOf("/"))
-        Dim s2 As String = utcdatetime.Substring(utcdatetime.IndexOf("/") + 1)
-        Utils.SetUTCProperty(invOp, "insDate.dateTimeFrom", CType(s1, DateTime), True)
-        Utils.SetUTCProperty(invOp, "insDate.dateTimeTo", CType(s2, DateTime), True)
+        Dim dateFrom As String = Left(utcdatetime, utcdatetime.IndexOf("/"))
+        Dim dateTo As String = utcdatetime.Substring(utcdatetime.IndexOf("/") + 1)
+        Utils.SetUTCProperty(invOp, "insDate.dateTimeFrom", CType(dateFrom, DateTime), True)
+        Utils.SetUTCProperty(invOp, "insDate.dateTimeTo", CType(dateTo, DateTime), True)
 
         Dim xml As String = invOp.GenXML
         invOp.Send(xml)
@@ -1816,7 +1816,7 @@ Public NotInheritable Class Main
 
     Private Shared Function GetItem(Of T)(ByVal dr As DataRow) As T
 
-        Dim temp As Type = GetType(T)
+        Dim itemType As Type = GetType(T)
 
         ' T needs a public parameterless constructor for Activator.CreateInstance.
         Dim obj As T = Activator.CreateInstance(Of T)()
@@ -1824,9 +1824,9 @@ Public NotInheritable Class Main
         For Each column As DataColumn In dr.Table.Columns
 
             ' GetProperties returns only public properties.
-            Dim pro() As PropertyInfo = temp.GetProperties()
+            Dim properties() As PropertyInfo = itemType.GetProperties()
 
-            For Each prop As PropertyInfo In pro
+            For Each prop As PropertyInfo In properties
 
                 ' Column and property names must match exactly, including case. Unmatched
                 ' columns and properties are skipped, and a DBNull value is passed to SetValue
